@@ -1,0 +1,112 @@
+Imports System.Reflection
+Imports System.Threading
+Imports Microsoft.Win32
+Imports System.Runtime.CompilerServices
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts the programs as their own start does, on an STA thread of the test process or as a
+''' process of their own, and finds the windows that they open.
+''' </summary>
+Friend Module Harness
+    Friend Const ServiceKey As String = "SYSTEM\CurrentControlSet\Services\SF-Reboot-To"
+    Friend Const SettingsKey As String = "HKEY_LOCAL_MACHINE\SOFTWARE\System Functions\Reboot-To"
+
+    ''' <summary>
+    ''' Runs a test's body in a process of its own, as the program's own start would have it
+    ''' (one run a process): True in the test runner, once that process has passed; False in the
+    ''' process itself, where the body then runs.
+    ''' </summary>
+    Friend Function Isolated(<CallerFilePath> Optional ByVal file As String = "", <CallerMemberName> Optional ByVal test As String = "") As Boolean
+        If Environment.GetEnvironmentVariable("REBOOTTO_TEST") IsNot Nothing Then Return False
+        Dim info As New ProcessStartInfo("mono", """" & New Uri(GetType(Harness).Assembly.CodeBase).LocalPath & """ " & IO.Path.GetFileNameWithoutExtension(file) & " " & test) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        info.EnvironmentVariables("REBOOTTO_TEST") = test
+        Dim child As Process = Process.Start(info)
+        Dim output As String = child.StandardOutput.ReadToEnd()
+        child.WaitForExit()
+        Assert.True(child.ExitCode = 0, output)
+        Return True
+    End Function
+
+    Public Function Main(ByVal args As String()) As Integer
+        Try
+            Dim testClass As Type = GetType(Harness).Assembly.GetType("RebootTo.Tests." & args(0))
+            Dim instance As Object = Activator.CreateInstance(testClass)
+            Try
+                testClass.GetMethod(args(1)).Invoke(instance, Nothing)
+            Finally
+                If TypeOf instance Is IDisposable Then CType(instance, IDisposable).Dispose()
+            End Try
+            Environment.Exit(0)
+        Catch ex As Exception
+            Console.WriteLine(If(ex.InnerException, ex).ToString())
+            Environment.Exit(1)
+        End Try
+        Return 1
+    End Function
+
+    Friend Function StartInProcess(ByVal main As Action(Of String()), ByVal ParamArray args As String()) As Thread
+        Dim t As New Thread(Sub() main(args))
+        t.SetApartmentState(ApartmentState.STA)
+        t.IsBackground = True
+        t.Start()
+        Return t
+    End Function
+
+    Friend Function RunProgram(ByVal exe As String, ByVal ParamArray args As String()) As Process
+        Dim info As New ProcessStartInfo("mono", exe & " " & String.Join(" ", args)) With {.UseShellExecute = False}
+        Return Process.Start(info)
+    End Function
+
+    Friend Function WaitFor(Of T As Class)(ByVal find As Func(Of T), Optional ByVal seconds As Integer = 20) As T
+        Dim deadline As Date = Date.Now.AddSeconds(seconds)
+        Do
+            Try
+                Dim found As T = find()
+                If found IsNot Nothing Then Return found
+            Catch ex As InvalidOperationException
+                ' The list of open forms changed while it was read.
+            End Try
+            Thread.Sleep(100)
+        Loop While Date.Now < deadline
+        Return Nothing
+    End Function
+
+    Friend Function OpenForm(Of F As Form)(Optional ByVal seconds As Integer = 20) As F
+        Return WaitFor(Function() Application.OpenForms.OfType(Of F)().FirstOrDefault(Function(x) Not x.IsDisposed), seconds)
+    End Function
+
+    ''' <summary>The message box that is open, if one opens in time.</summary>
+    Friend Function MessageBoxForm(Optional ByVal seconds As Integer = 20) As Form
+        Return WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.GetType().Name = "MessageBoxForm" AndAlso Not x.IsDisposed), seconds)
+    End Function
+
+    Friend Function Field(ByVal target As Object, ByVal name As String) As Object
+        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target)
+    End Function
+
+    ''' <summary>Reads a message box's text and closes it.</summary>
+    Friend Function Answer(ByVal box As Form) As String
+        Dim text As String = CStr(Field(box, "msgbox_text"))
+        Dim ok As Button = CType(Field(box, "buttons"), Button())(0)
+        box.Invoke(Sub() ok.PerformClick())
+        Return text
+    End Function
+
+    Friend Sub CloseForm(ByVal form As Form, ByVal program As Thread)
+        form.Invoke(Sub() form.Close())
+        Assert.True(program.Join(20000), "the program did not end")
+    End Sub
+
+    Friend Sub RemoveService()
+        Dim pid As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\" & ServiceKey, "ProcessId", Nothing)
+        If pid IsNot Nothing Then
+            Try
+                Process.GetProcessById(CInt(pid)).Kill()
+            Catch ex As ArgumentException
+            End Try
+        End If
+        Registry.LocalMachine.DeleteSubKeyTree(ServiceKey, False)
+    End Sub
+End Module
