@@ -31,9 +31,16 @@ Public Class MemoryManagement
     Sub clean()
         GC.GetTotalMemory(True)
         GC.Collect()
-        GC.WaitForFullGCComplete()
+        ' Mono has no full-GC notifications: these two throw NotImplementedException there.
+        Try
+            GC.WaitForFullGCComplete()
+        Catch ex As NotImplementedException
+        End Try
         GC.WaitForPendingFinalizers()
-        GC.WaitForFullGCApproach()
+        Try
+            GC.WaitForFullGCApproach()
+        Catch ex As NotImplementedException
+        End Try
         EmptyWorkingSet(Process.GetCurrentProcess().Handle)
     End Sub
 

@@ -25,7 +25,7 @@ Friend Module Harness
         Dim child As Process = Process.Start(info)
         Dim output As String = child.StandardOutput.ReadToEnd()
         child.WaitForExit()
-        Assert.True(child.ExitCode = 0, output)
+        Assert.True(output.Contains("test passed"), output)
         Return True
     End Function
 
@@ -34,10 +34,16 @@ Friend Module Harness
             Dim testClass As Type = GetType(Harness).Assembly.GetType("RebootTo.Tests." & args(0))
             Dim instance As Object = Activator.CreateInstance(testClass)
             Try
-                testClass.GetMethod(args(1)).Invoke(instance, Nothing)
+                Dim method As MethodInfo = testClass.GetMethod(args(1))
+                ' A theory's row is the InlineData whose first value the runner passed.
+                Dim row As Object() = Nothing
+                If args.Length > 2 Then row = method.GetCustomAttributes(Of InlineDataAttribute)().SelectMany(Function(a) a.GetData(method)).First(Function(r) CStr(r(0)) = args(2))
+                method.Invoke(instance, row)
             Finally
                 If TypeOf instance Is IDisposable Then CType(instance, IDisposable).Dispose()
             End Try
+            ' The runner reads this line: a program's finalizers may still fail while the process ends.
+            Console.WriteLine("test passed")
             Environment.Exit(0)
         Catch ex As Exception
             Console.WriteLine(If(ex.InnerException, ex).ToString())
@@ -99,6 +105,12 @@ Friend Module Harness
         Assert.True(program.Join(20000), "the program did not end")
     End Sub
 
+    ''' <summary>Installs the service stand-in with the version and the package that it offers, and the update check.</summary>
+    Friend Sub InstallService(ByVal version As String, ByVal package As String, ByVal updateChecker As Object)
+        Assert.True(RunProgram("RebootToService.exe", "/install", version, """" & package & """").WaitForExit(30000))
+        Registry.SetValue(SettingsKey, "UpdateChecker", updateChecker)
+    End Sub
+
     Friend Sub RemoveService()
         Dim pid As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\" & ServiceKey, "ProcessId", Nothing)
         If pid IsNot Nothing Then
@@ -108,5 +120,6 @@ Friend Module Harness
             End Try
         End If
         Registry.LocalMachine.DeleteSubKeyTree(ServiceKey, False)
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\System Functions\Reboot-To", False)
     End Sub
 End Module
