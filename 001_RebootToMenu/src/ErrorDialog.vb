@@ -53,9 +53,10 @@ Public Class ErrorDialog
             Threading.Thread.Sleep(50)
         Loop
         ' Ignore tells the caller that this dialog was closed through the report path rather than
-        ' OK.
-        DialogResult = Windows.Forms.DialogResult.Ignore
+        ' OK. canclose comes first: Mono closes a modal dialog as soon as its DialogResult is set,
+        ' and a refused close there resets it.
         canclose = True
+        DialogResult = Windows.Forms.DialogResult.Ignore
         Me.Close()
     End Sub
 

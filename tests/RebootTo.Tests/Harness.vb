@@ -71,8 +71,8 @@ Friend Module Harness
             Try
                 Dim found As T = find()
                 If found IsNot Nothing Then Return found
-            Catch ex As InvalidOperationException
-                ' The list of open forms changed while it was read.
+            Catch ex As Exception
+                ' Not there yet, or the list of open forms changed while it was read.
             End Try
             Thread.Sleep(100)
         Loop While Date.Now < deadline
