@@ -48,6 +48,5 @@ Public Class MenuTests
         Dim second = RunProgram("RebootToMenu.exe", "/x")
         Assert.True(second.WaitForExit(30000))
         Assert.Contains("already running", Answer(MessageBoxForm()))
-        CloseForm(main, program)
     End Sub
 End Class
