@@ -20,10 +20,11 @@ Friend Module Harness
     ''' </summary>
     Friend Function Isolated(<CallerFilePath> Optional ByVal file As String = "", <CallerMemberName> Optional ByVal test As String = "") As Boolean
         If Environment.GetEnvironmentVariable("REBOOTTO_TEST") IsNot Nothing Then Return False
-        Dim info As New ProcessStartInfo("mono", """" & New Uri(GetType(Harness).Assembly.CodeBase).LocalPath & """ " & IO.Path.GetFileNameWithoutExtension(file) & " " & test) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim info As New ProcessStartInfo("mono", """" & New Uri(GetType(Harness).Assembly.CodeBase).LocalPath & """ " & IO.Path.GetFileNameWithoutExtension(file) & " " & test) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("REBOOTTO_TEST") = test
         Dim child As Process = Process.Start(info)
-        Dim output As String = child.StandardOutput.ReadToEnd()
+        Dim errors As Tasks.Task(Of String) = child.StandardError.ReadToEndAsync()
+        Dim output As String = child.StandardOutput.ReadToEnd() & errors.Result
         child.WaitForExit()
         Assert.True(output.Contains("test passed"), output)
         Return True
