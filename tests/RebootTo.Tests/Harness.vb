@@ -20,12 +20,14 @@ Friend Module Harness
     ''' </summary>
     Friend Function Isolated(<CallerFilePath> Optional ByVal file As String = "", <CallerMemberName> Optional ByVal test As String = "") As Boolean
         If Environment.GetEnvironmentVariable("REBOOTTO_TEST") IsNot Nothing Then Return False
-        Dim info As New ProcessStartInfo("mono", """" & New Uri(GetType(Harness).Assembly.CodeBase).LocalPath & """ " & IO.Path.GetFileNameWithoutExtension(file) & " " & test) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        info.EnvironmentVariables("REBOOTTO_TEST") = test
+        ' The output goes to a file: what the test process starts (a service, a server) may outlive it.
+        Dim log As String = IO.Path.GetTempFileName()
+        Dim info As New ProcessStartInfo("sh", "-c ""exec mono \""$0\"" \""$@\"" > \""$REBOOTTO_TEST\"" 2>&1"" """ & New Uri(GetType(Harness).Assembly.CodeBase).LocalPath & """ " & IO.Path.GetFileNameWithoutExtension(file) & " " & test) With {.UseShellExecute = False}
+        info.EnvironmentVariables("REBOOTTO_TEST") = log
         Dim child As Process = Process.Start(info)
-        Dim errors As Tasks.Task(Of String) = child.StandardError.ReadToEndAsync()
-        Dim output As String = child.StandardOutput.ReadToEnd() & errors.Result
-        child.WaitForExit()
+        If Not child.WaitForExit(300000) Then child.Kill()
+        Dim output As String = IO.File.ReadAllText(log)
+        IO.File.Delete(log)
         Assert.True(output.Contains("test passed"), output)
         Return True
     End Function
