@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 Imports Reboot_To_Menu
 
 Public Class ErrorDialogTests
-    Implements IDisposable
+    Inherits WithoutService
 
     <DllImport("user32.dll")>
     Private Shared Function GetSystemMenu(ByVal hWnd As IntPtr, ByVal bRevert As Boolean) As IntPtr
@@ -10,14 +10,6 @@ Public Class ErrorDialogTests
     <DllImport("user32.dll")>
     Private Shared Function GetMenuItemCount(ByVal hMenu As IntPtr) As Integer
     End Function
-
-    Public Sub New()
-        RemoveService()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        RemoveService()
-    End Sub
 
     <Fact>
     Public Sub UnhandledErrorOpensTheDialogThatOnlyOkCloses()

@@ -126,3 +126,18 @@ Friend Module Harness
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\System Functions\Reboot-To", False)
     End Sub
 End Module
+
+''' <summary>
+''' A test that starts with no Reboot-To service or settings on the machine and leaves none.
+''' </summary>
+Public MustInherit Class WithoutService
+    Implements IDisposable
+
+    Protected Sub New()
+        RemoveService()
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        RemoveService()
+    End Sub
+End Class

@@ -2,15 +2,7 @@ Imports Microsoft.Win32
 Imports Reboot_To_Menu
 
 Public Class MenuTests
-    Implements IDisposable
-
-    Public Sub New()
-        RemoveService()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        RemoveService()
-    End Sub
+    Inherits WithoutService
 
     <Fact>
     Public Sub StartsHiddenWithItsTrayIconWithoutTheService()

@@ -2,18 +2,14 @@ Imports Reboot_To_Menu
 
 ''' <summary>"Send error report..." from the dialog of an unhandled error, against the report server stand-in.</summary>
 Public Class ReportTests
-    Implements IDisposable
+    Inherits WithoutService
 
     Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
     Private server As Process
 
-    Public Sub New()
-        RemoveService()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         If server IsNot Nothing AndAlso Not server.HasExited Then server.Kill()
-        RemoveService()
+        MyBase.Dispose()
     End Sub
 
     Private Sub StartServer(ByVal program As String)

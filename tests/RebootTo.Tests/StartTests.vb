@@ -1,14 +1,6 @@
 ''' <summary>Both programs, started as processes of their own.</summary>
 Public Class StartTests
-    Implements IDisposable
-
-    Public Sub New()
-        RemoveService()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        RemoveService()
-    End Sub
+    Inherits WithoutService
 
     <Theory>
     <InlineData("RebootToMenu.exe")>

@@ -2,15 +2,7 @@ Imports Reboot_To_Menu
 
 ''' <summary>The Reboot-To service and the update check through it, from the tray program's start.</summary>
 Public Class UpdaterTests
-    Implements IDisposable
-
-    Public Sub New()
-        RemoveService()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        RemoveService()
-    End Sub
+    Inherits WithoutService
 
     <Fact>
     Public Sub StoppedServiceIsStartedAndAnswers()
