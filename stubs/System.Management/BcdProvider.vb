@@ -120,22 +120,25 @@ Namespace System.Management
             Dim a As Dictionary(Of String, Object) = args.Values
             Dim out As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             Dim ok As Boolean = False
+            Dim fileArgument As Object = Nothing
+            a.TryGetValue("File", fileArgument)
+            Dim storeFile As String = CStr(fileArgument)
             Select Case method
                 Case "OpenStore"
-                    ok = Load(CStr(a("File"))) IsNot Nothing
-                    If ok AndAlso CStr(a("File")) <> "" AndAlso Not storeFiles.Contains(CStr(a("File"))) Then storeFiles.Add(CStr(a("File")))
-                    out("Store") = If(ok, StoreObject(CStr(a("File"))), Nothing)
+                    ok = Load(storeFile) IsNot Nothing
+                    If ok AndAlso storeFile <> "" AndAlso Not storeFiles.Contains(storeFile) Then storeFiles.Add(storeFile)
+                    out("Store") = If(ok, StoreObject(storeFile), Nothing)
                 Case "CreateStore"
-                    ok = CStr(a("File")) <> "" AndAlso Not File.Exists(CStr(a("File")))
-                    If ok Then Save(CStr(a("File")), New Dictionary(Of String, UInteger))
-                    out("Store") = If(ok, StoreObject(CStr(a("File"))), Nothing)
+                    ok = storeFile <> "" AndAlso Not File.Exists(storeFile)
+                    If ok Then Save(storeFile, New Dictionary(Of String, UInteger))
+                    out("Store") = If(ok, StoreObject(storeFile), Nothing)
                 Case "ImportStore", "ImportStoreWithFlags"
-                    Dim objects As Dictionary(Of String, UInteger) = If(CStr(a("File")) = "", Nothing, Load(CStr(a("File"))))
+                    Dim objects As Dictionary(Of String, UInteger) = If(storeFile = "", Nothing, Load(storeFile))
                     ok = objects IsNot Nothing
                     If ok Then systemStore = objects
                 Case "ExportStore"
-                    ok = systemStore IsNot Nothing AndAlso CStr(a("File")) <> ""
-                    If ok Then Save(CStr(a("File")), systemStore)
+                    ok = systemStore IsNot Nothing AndAlso storeFile <> ""
+                    If ok Then Save(storeFile, systemStore)
                 Case "DeleteSystemStore"
                     ok = systemStore IsNot Nothing
                     systemStore = Nothing
