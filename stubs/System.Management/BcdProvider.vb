@@ -160,7 +160,7 @@ Namespace System.Management
 
         Private Function InvokeOnStore(ByVal file As String, ByVal method As String, ByVal a As Dictionary(Of String, Object), ByVal out As Dictionary(Of String, Object)) As Boolean
             Dim objects As Dictionary(Of String, UInteger) = Load(file)
-            out("Object") = Nothing
+            out(If(method = "EnumerateObjects", "Objects", "Object")) = Nothing
             If objects Is Nothing Then Return False
             Select Case method
                 Case "OpenObject"

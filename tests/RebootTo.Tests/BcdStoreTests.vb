@@ -29,8 +29,11 @@ Public Class BcdStoreTests
         store.CommitObject()
         Assert.Contains(file, BcdStore.GetInstances().Cast(Of BcdStore)().Select(Function(s) s.FilePath))
         Assert.Equal({file}, BcdStore.GetInstances("FilePath = '" & file & "'").Cast(Of BcdStore)().Select(Function(s) s.FilePath))
-        Call New BcdStore(file).Delete()
+        Dim bound As New BcdStore(file)
+        bound.Delete()
         Assert.Empty(BcdStore.GetInstances("FilePath = '" & file & "'"))
+        Dim objects() As ManagementBaseObject = {}
+        Assert.False(bound.EnumerateObjects(BootApp, objects) OrElse objects IsNot Nothing)
     End Sub
 
     <Fact>
