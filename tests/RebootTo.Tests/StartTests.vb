@@ -1,13 +1,15 @@
 ''' <summary>Both programs, started as processes of their own.</summary>
 Public Class StartTests
     Inherits WithoutService
+    ' Under Mono an exit right after the single-instance listener starts may wait 40 s for the finalizer.
+    Private Const ExitWait As Integer = 90000
 
     <Theory>
     <InlineData("RebootToMenu.exe")>
     <InlineData("RebootToBCDEditor.exe")>
     Public Sub UninstallCloseEndsWithCode15(ByVal exe As String)
         Dim started = RunProgram(exe, "/uninstallclose")
-        Assert.True(started.WaitForExit(30000))
+        Assert.True(started.WaitForExit(ExitWait))
         Assert.Equal(15, started.ExitCode)
     End Sub
 
@@ -19,9 +21,9 @@ Public Class StartTests
         Try
             Threading.Thread.Sleep(6000)
             Dim second = RunProgram(exe, "/uninstallclose")
-            Assert.True(running.WaitForExit(30000))
+            Assert.True(running.WaitForExit(ExitWait))
             Assert.Equal(15, running.ExitCode)
-            Assert.True(second.WaitForExit(30000))
+            Assert.True(second.WaitForExit(ExitWait))
         Finally
             If Not running.HasExited Then running.Kill()
         End Try
