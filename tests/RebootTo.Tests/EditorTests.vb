@@ -14,10 +14,6 @@ Public Class EditorTests
     <Fact>
     Public Sub SecondStartIsRefusedByTheRunningCopy()
         If Isolated() Then Return
-        Dim program = StartInProcess(AddressOf StartUp.Main)
-        Dim main = OpenForm(Of Main)()
-        Threading.Thread.Sleep(3000)
-        Assert.True(RunProgram("RebootToBCDEditor.exe", "/x").WaitForExit(30000))
-        Assert.Contains("BCD Edit Lite is already running", Answer(MessageBoxForm()))
+        Assert.Contains("BCD Edit Lite is already running", SecondStartMessage(Of Main)(AddressOf StartUp.Main, "RebootToBCDEditor.exe"))
     End Sub
 End Class

@@ -108,6 +108,15 @@ Friend Module Harness
         Assert.True(program.Join(20000), "the program did not end")
     End Sub
 
+    ''' <summary>Starts a program in the test process and then a second copy of it; the message that the running copy shows.</summary>
+    Friend Function SecondStartMessage(Of F As Form)(ByVal main As Action(Of String()), ByVal exe As String) As String
+        StartInProcess(main)
+        OpenForm(Of F)()
+        Thread.Sleep(3000)
+        Assert.True(RunProgram(exe, "/x").WaitForExit(30000))
+        Return Answer(MessageBoxForm())
+    End Function
+
     ''' <summary>Installs the service stand-in with the version and the package that it offers, and the update check.</summary>
     Friend Sub InstallService(ByVal version As String, ByVal package As String, ByVal updateChecker As Object)
         Assert.True(RunProgram("RebootToService.exe", "/install", version, """" & package & """").WaitForExit(30000))

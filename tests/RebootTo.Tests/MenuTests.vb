@@ -34,11 +34,6 @@ Public Class MenuTests
     <Fact>
     Public Sub SecondStartIsRefusedByTheRunningCopy()
         If Isolated() Then Return
-        Dim program = StartInProcess(AddressOf StartUp.Main)
-        Dim main = OpenForm(Of MainFRM)()
-        Threading.Thread.Sleep(3000)
-        Dim second = RunProgram("RebootToMenu.exe", "/x")
-        Assert.True(second.WaitForExit(30000))
-        Assert.Contains("already running", Answer(MessageBoxForm()))
+        Assert.Contains("already running", SecondStartMessage(Of MainFRM)(AddressOf StartUp.Main, "RebootToMenu.exe"))
     End Sub
 End Class
