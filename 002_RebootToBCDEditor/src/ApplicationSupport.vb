@@ -35,7 +35,7 @@ Public Class ApplicationSupport
                 .Verb = "runas"
                 Dim args As String = String.Empty
                 For Each cli As String In e.CommandLine
-                    args &= " " & cli
+                    args &= " """ & cli & """"
                 Next
                 .Arguments = args
             End With
@@ -72,5 +72,6 @@ Public Class ApplicationSupport
     Private Sub MyApplication_UnhandledException(ByVal sender As Object, ByVal e As Microsoft.VisualBasic.ApplicationServices.UnhandledExceptionEventArgs) Handles Me.UnhandledException
         ' Setting this to False keeps the application running after an unhandled exception.
         e.ExitApplication = False
+        MsgBox(e.Exception.Message, MsgBoxStyle.Critical, "Reboot-To")
     End Sub
 End Class
