@@ -38,8 +38,8 @@ Public Class ApplicationSupport
                 .Verb = "runas"
                 Dim arggg As String = String.Empty
                 For Each argg As String In e.CommandLine
-                    ' Each argument gets a leading space, e.g. /a and /b give " /a /b".
-                    arggg = arggg & " " & argg
+                    ' Each argument is quoted after a leading space, e.g. /a and /b give " "/a" "/b"".
+                    arggg = arggg & " """ & argg & """"
                 Next
                 .Arguments = arggg
             End With

@@ -77,7 +77,7 @@ Public Class ErrorDialog
         prestr += ControlChars.NewLine + My.Computer.Info.OSFullName + ":" + My.Computer.Info.OSPlatform + ":" + My.Computer.Info.OSVersion + " : " + My.Application.Info.Version.ToString + ControlChars.NewLine + Application.StartupPath + ControlChars.NewLine + ControlChars.NewLine + "====== Loaded Images ======" + ControlChars.NewLine
         Dim prc As Process = Process.GetCurrentProcess
         For Each pm As ProcessModule In prc.Modules
-            prestr += pm.ModuleName + ControlChars.NewLine + pm.FileVersionInfo.ToString + ControlChars.NewLine & pm.EntryPointAddress.ToInt32 & ControlChars.NewLine + pm.FileName + ControlChars.NewLine + "--- --- --- === --- --- ---" + ControlChars.NewLine
+            prestr += pm.ModuleName + ControlChars.NewLine + pm.FileVersionInfo.ToString + ControlChars.NewLine & pm.EntryPointAddress.ToInt64 & ControlChars.NewLine + pm.FileName + ControlChars.NewLine + "--- --- --- === --- --- ---" + ControlChars.NewLine
             ' Each loaded module adds 50 ms, so 40 modules add about two seconds.
             Threading.Thread.Sleep(50)
         Next
@@ -94,7 +94,7 @@ Public Class ErrorDialog
 
     ''' <summary>
     ''' Reading e.Result rethrows any exception raised in DoWork. That error, and any upload
-    ''' failure, ends in the empty Catch with no message, and the dialog still closes.
+    ''' failure, is shown as an error message, and the dialog still closes.
     ''' </summary>
     Private Sub Report_Writer_RunWorkerCompleted(ByVal sender As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles Report_Writer.RunWorkerCompleted
         Try
@@ -117,6 +117,7 @@ Public Class ErrorDialog
                 End If
             End Using
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical, Text)
         End Try
     End Sub
 

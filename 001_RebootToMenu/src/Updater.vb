@@ -54,6 +54,7 @@ Public Class Updater
             End With
             start.Start()
         Catch ex As Exception
+            MsgBox("The update package could not be started." & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Reboot-To")
         End Try
     End Sub
     Public upthr As Threading.Thread
@@ -122,7 +123,7 @@ Public Class Updater
             notifyicon.ShowBalloonTip(50000, "Reboot-To Update.", status_string, ToolTipIcon.Error)
         Else
             If status_string.ToLower.Contains("beta".ToLower) = False Then
-                notifyicon.Text = notifyicon.Text & vbCrLf & "There is a package ready to be downloaded."
+                If Not notifyicon.Text.Contains("There is a package ready to be downloaded.") Then notifyicon.Text = notifyicon.Text & vbCrLf & "There is a package ready to be downloaded."
                 status_string = status_string & vbCrLf & "Double click the icon to update now."
                 notifyicon.ShowBalloonTip(50000, "Reboot-To Update.", status_string, ToolTipIcon.Info)
             Else
@@ -169,14 +170,14 @@ Public Class Updater
 
                 ss.WriteString("QuerySoftwareUpdate")
                 Dim newestVersion As String = ss.ReadString()
-                Dim myVersion As String = My.Application.Info.Version.Build & "." & My.Application.Info.Version.Revision
+                Dim myVersion As New Version(My.Application.Info.Version.Build, My.Application.Info.Version.Revision)
                 If newestVersion = "error" Then
                     return_msg = "Error: There was a problem connecting to the System Functions Update Server. Please try again later."
-                ElseIf myVersion < newestVersion Then
+                ElseIf myVersion < New Version(newestVersion) Then
                     return_msg = "There is an update package ready to download."
-                ElseIf myVersion > newestVersion Then
+                ElseIf myVersion > New Version(newestVersion) Then
                     return_msg = "You do not need to update your software because you are using a beta\ higher version than what is offered on the System Functions Update Server."
-                ElseIf myVersion = newestVersion Then
+                ElseIf myVersion = New Version(newestVersion) Then
                     return_msg = "current"
                 End If
 

@@ -59,11 +59,13 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub WithoutServerTheDialogClosesSilently()
+    Public Sub WithoutServerTheFailureIsShownAndTheDialogCloses()
         If Isolated() Then Return
         Dim dialog = SendReport()
-        Assert.NotNull(WaitFor(Function() If(dialog.IsDisposed, dialog, Nothing), 120))
+        Dim box = MessageBoxForm(120)
+        Assert.Equal("Error", Field(box, "alert_type").ToString())
+        Answer(box)
+        Assert.NotNull(WaitFor(Function() If(dialog.IsDisposed, dialog, Nothing)))
         Assert.Equal(DialogResult.Ignore, dialog.DialogResult)
-        Assert.Null(MessageBoxForm(1))
     End Sub
 End Class

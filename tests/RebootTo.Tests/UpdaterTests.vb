@@ -17,6 +17,7 @@ Public Class UpdaterTests
 
     <Theory>
     <InlineData("5.6", "There is an update package ready to download." & vbCrLf & "Double click the icon to update now.")>
+    <InlineData("10.0", "There is an update package ready to download.")>
     <InlineData("5.0", "")>
     <InlineData("4.9", "You do not need to update your software because you are using a beta")>
     <InlineData("", "Error: There was a problem connecting to the System Functions Update Server.")>
@@ -30,7 +31,9 @@ Public Class UpdaterTests
         Dim main = OpenForm(Of MainFRM)()
         Threading.Thread.Sleep(4000)
         Assert.StartsWith(balloon, main.NotifyIcon.BalloonTipText)
-        Assert.Equal(version = "5.6", main.NotifyIcon.Text.Contains("There is a package ready to be downloaded."))
+        ' The watcher's check, five hours on, finds the same; the tray text says it once.
+        GetType(Updater).GetMethod("LoadUpdater", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Field(main, "updateChecker"), Nothing)
+        Assert.Equal(If(balloon.StartsWith("There is"), "Reboot-To" & vbCrLf & "There is a package ready to be downloaded.", "Reboot-To"), main.NotifyIcon.Text)
     End Sub
 
     <Fact>

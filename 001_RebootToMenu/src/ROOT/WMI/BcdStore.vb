@@ -734,11 +734,11 @@ Public Class BcdStore
 
         Public Overridable Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements ICollection.CopyTo
             privColObj.CopyTo(array, index)
-            ' The raw ManagementObjects are copied first, then each slot of the array is
+            ' The raw ManagementObjects are copied first, then each slot they fill is
             ' overwritten with a BcdStore wrapper around it. Callers therefore receive wrappers
             ' rather than raw objects.
             Dim i As Integer
-            For i = 0 To array.Length - 1
+            For i = index To index + privColObj.Count - 1
                 array.SetValue(New BcdStore(CType(array.GetValue(i), ManagementObject)), i)
             Next i
         End Sub
@@ -834,7 +834,7 @@ Public Class BcdStore
             ' For enum types, a value already of the target type is returned unchanged. A Nothing
             ' value whose property need not be serialized shows as "NULL_ENUM_VALUE".
             If (baseType.BaseType Is GetType(System.Enum)) Then
-                If (value.GetType() Is destinationType) Then
+                If (value IsNot Nothing AndAlso value.GetType() Is destinationType) Then
                     Return value
                 End If
                 If ((value Is Nothing) _
