@@ -4,7 +4,6 @@ Public Class Updater
     Public Delegate Sub UpdateMenuCallback(ByVal status As Boolean, ByVal status_string As String)
     Private _update As Boolean
     Private _Calling_Form As Form
-    Private updater As Boolean = False
     Public regKey As String = "HKEY_LOCAL_MACHINE\SOFTWARE\System Functions\Reboot-To"
 
 
@@ -37,13 +36,10 @@ Public Class Updater
     End Sub
     Public Sub DownloadToInstall()
         Try
-            Dim recieved_package As String = ConnectDownloadPackage()
-            Dim Debug_Message As String = recieved_package
-            Dim DebugMessage As String = recieved_package
-            Dim split_path = DebugMessage.Split("|")
-            Dim installer_args = Debug_Message.Split("|")
-            Dim installer = split_path(0)
-            Dim arguments = installer_args(1)
+            Dim received_package As String = ConnectDownloadPackage()
+            Dim package_parts = received_package.Split("|")
+            Dim installer = package_parts(0)
+            Dim arguments = package_parts(1)
 
             Dim start As New Process()
             With start.StartInfo
@@ -82,11 +78,11 @@ Public Class Updater
 
     Private Function get_time_taken() As String
         Dim time_taken As String = String.Empty
-        Dim rn As System.TimeSpan = date1 - date2
+        Dim elapsed As System.TimeSpan = date1 - date2
         If date1 = #12:00:00 AM# Then
             time_taken = "0"
         Else
-            time_taken = rn.Hours
+            time_taken = elapsed.Hours
         End If
         Return (time_taken)
     End Function
@@ -102,12 +98,12 @@ Public Class Updater
 
 
             date2 = DateAndTime.Now
-            Dim ftr As Integer = CInt(get_time_taken())
-            While ftr < 5
+            Dim hours_taken As Integer = CInt(get_time_taken())
+            While hours_taken < 5
 
                 tot += GC.GetTotalMemory(True)
                 date1 = DateAndTime.Now
-                ftr = CInt(get_time_taken())
+                hours_taken = CInt(get_time_taken())
                 Threading.Thread.Sleep(2500)
             End While
             'my process callback is here
@@ -122,7 +118,7 @@ Public Class Updater
             notifyicon.BalloonTipText = status_string
             notifyicon.ShowBalloonTip(50000, "Reboot-To Update.", status_string, ToolTipIcon.Error)
         Else
-            If status_string.ToLower.Contains("beta".ToLower) = False Then
+            If status_string.ToLower.Contains("beta") = False Then
                 If Not notifyicon.Text.Contains("There is a package ready to be downloaded.") Then notifyicon.Text = notifyicon.Text & vbCrLf & "There is a package ready to be downloaded."
                 status_string = status_string & vbCrLf & "Double click the icon to update now."
                 notifyicon.ShowBalloonTip(50000, "Reboot-To Update.", status_string, ToolTipIcon.Info)
@@ -166,7 +162,7 @@ Public Class Updater
             If (ss.ReadString() = "SF-Reboot-To-OSInfo") Then
 
                 ss.WriteString("Welcome")
-                Dim ack_inf As String = ss.ReadString()
+                ss.ReadString()
 
                 ss.WriteString("QuerySoftwareUpdate")
                 Dim newestVersion As String = ss.ReadString()
@@ -210,7 +206,7 @@ Public Class Updater
             If (ss.ReadString() = "SF-Reboot-To-OSInfo") Then
 
                 ss.WriteString("Welcome")
-                Dim ack_inf As String = ss.ReadString()
+                ss.ReadString()
 
                 ss.WriteString("DownloadNewerVersion")
                 Dim newestVersion As String = ss.ReadString()
