@@ -32,19 +32,19 @@ Public Class ApplicationSupport
         ' A non-admin instance relaunches itself elevated with the same arguments and ends,
         ' whether or not the relaunch started.
         If Not IsAdmin() Then
-            Dim newProp As New Process()
-            With newProp.StartInfo
-                .FileName = CStr(AppImage)
+            Dim elevated As New Process()
+            With elevated.StartInfo
+                .FileName = AppImage
                 .Verb = "runas"
-                Dim arggg As String = String.Empty
-                For Each argg As String In e.CommandLine
+                Dim args As String = String.Empty
+                For Each cli As String In e.CommandLine
                     ' Each argument is quoted after a leading space, e.g. /a and /b give " "/a" "/b"".
-                    arggg = arggg & " """ & argg & """"
+                    args &= " """ & cli & """"
                 Next
-                .Arguments = arggg
+                .Arguments = args
             End With
             Try
-                newProp.Start()
+                elevated.Start()
                 End
             Catch ex As Exception
                 End
@@ -85,11 +85,7 @@ Public Class ApplicationSupport
                 Environment.Exit(15)
             End Try
         Else
-            If e.CommandLine.Contains("/servicestart") Then
-                MsgBox("Reboot-To is already running. Please close all other instances of Reboot-To to continue.", MsgBoxStyle.Critical, "Reboot-To")
-            Else
-                MsgBox("Reboot-To is already running. Please close all other instances of Reboot-To to continue.", MsgBoxStyle.Critical, "Reboot-To")
-            End If
+            MsgBox("Reboot-To is already running. Please close all other instances of Reboot-To to continue.", MsgBoxStyle.Critical, "Reboot-To")
         End If
     End Sub
 
@@ -110,7 +106,7 @@ Public Class ApplicationSupport
         x.err = 900
         x.ex = e.Exception
         x.TopMost = True
-        Dim dr As DialogResult = x.ShowDialog()
+        x.ShowDialog()
         x.Close()
         x.Dispose()
         GC.Collect()
